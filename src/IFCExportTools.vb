@@ -117,7 +117,7 @@ Public Class IFCExportTools
         Public Sub New(ByRef TrAct As Transaction, ByRef SolidObj As Solid3d, Optional ByRef SourceBlRef As BlockReference = Nothing)
             pIsFromSolid = True
             pSourceEntLayerName = SolidObj.Layer
-            getDetailsFromSolid(TrAct, SolidObj)
+            getDetailsFromSolid(TrAct, SolidObj, SourceBlRef)
             pIsValid = (pFaces IsNot Nothing AndAlso pFaces.Count > 0)
         End Sub
 
