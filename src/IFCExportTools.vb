@@ -195,9 +195,9 @@ Public Class IFCExportTools
                 Pnts.Add(FaceObj.GetVertexAt(0))
                 Pnts.Add(FaceObj.GetVertexAt(1))
                 Pnts.Add(FaceObj.GetVertexAt(2))
-                ' The fourth corner is kept only if it lies more than 0.001 from the first;
-                ' otherwise the face is exported as a triangle.
-                If FaceObj.GetVertexAt(0).DistanceTo(FaceObj.GetVertexAt(3)) > 0.001 Then Pnts.Add(FaceObj.GetVertexAt(3))
+                ' The fourth corner is kept only if it lies more than 0.001 from the first and
+                ' from the third; otherwise the face is exported as a triangle.
+                If FaceObj.GetVertexAt(0).DistanceTo(FaceObj.GetVertexAt(3)) > 0.001 AndAlso FaceObj.GetVertexAt(2).DistanceTo(FaceObj.GetVertexAt(3)) > 0.001 Then Pnts.Add(FaceObj.GetVertexAt(3))
                 pFaces.Add(New CADFace(Pnts, getColor(TrAct, FaceObj, SourceBlRef)))
             End If
             pIsValid = (pFaces IsNot Nothing AndAlso pFaces.Count > 0)
@@ -254,6 +254,7 @@ Public Class IFCExportTools
             ' getDetailsFromSolid reads the colour from the solid and is not given SourceBlRef.
             Solid.Color = Color.FromRgb(bc(0), bc(1), bc(2))
             getDetailsFromSolid(TrAct, Solid)
+            Solid.Dispose()
             pIsValid = (pFaces IsNot Nothing AndAlso pFaces.Count > 0)
         End Sub
 
@@ -375,7 +376,7 @@ Public Class IFCExportTools
                         m2c.MaxNodeSpacing = MeshImportDensity.Length / 20.0
                         m2c.MaxSubdivisions = 100
                         Using m2f As Mesh2dFilter = New Mesh2dFilter
-                            m2f.Insert(CADSol, m2c)
+                            m2f.Insert(Fc, m2c)
                             Dim faceNumber = 0
                             Using m2d As Mesh2d = New Mesh2d(m2f)
                                 For Each el2d As Element2d In m2d.Element2ds
@@ -394,6 +395,7 @@ Public Class IFCExportTools
                     End Using
                 End If
             Next
+            CADSol.Dispose()
         End Sub
 
 #End Region

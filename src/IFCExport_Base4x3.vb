@@ -68,6 +68,8 @@ Public Class IFCExport_Base4x3
     Public Function closeAndSave(ByVal FileName As String, ByVal Overwrite As Boolean) As Boolean
         Dim aRet As Boolean = True
         Try
+            ' Without Overwrite, an existing file is kept and the save fails.
+            If Not Overwrite AndAlso System.IO.File.Exists(FileName) Then Throw New System.IO.IOException("Die Datei existiert bereits.")
             'transaction commit
             pIfcTrAct.Commit()
             'model speichern
@@ -79,6 +81,7 @@ Public Class IFCExport_Base4x3
         Catch ex As Exception
             TORTERIOMessaging.MessageAdd2("Fehler beim Schreiben der IFC-Datei '" + FileName + ".", ex, TORTERIOMessaging.MsgTypes.Exception__Error__Warning__Info__Success, False, Nothing)
             aRet = False
+            myFinalize()
         End Try
         ' This is reset even when saving failed.
         pIsInitialized = False

@@ -66,8 +66,8 @@ Public Class IFCExport_OOC
                                      ByRef ObjAttributes As Dictionary(Of Teigha.DatabaseServices.ObjectId, Dictionary(Of String, Object)),
                                      ByVal doubleSidedGeom As Boolean, ByVal minHeight As Double) As Boolean
         ' The result is True even when single objects are reported as unsupported or skipped. It
-        ' is False only when no database is given, when there is nothing to export, or when an
-        ' exception occurs.
+        ' is False only when no database is given, when there is nothing to export, when the file
+        ' cannot be written, or when an exception occurs.
         Dim retVal As Boolean = True
         Dim ccDb As Teigha.DatabaseServices.Database = AcadDoc.Database
         ' ifc file path
@@ -110,11 +110,15 @@ Public Class IFCExport_OOC
                         If minHeight <= 0.0 Then
                             inBounds = True
                         Else
-                            ' An exception from GeometricExtents here is caught by the outer
-                            ' handler. That ends the whole export without writing a file.
-                            If entCAD.GeometricExtents.MaxPoint.Z >= minHeight Then
-                                inBounds = True
-                            End If
+                            ' An object whose extents cannot be computed is skipped silently
+                            ' through the empty Catch, as in getObjectsToExport.
+                            Try
+                                If entCAD.GeometricExtents.MaxPoint.Z >= minHeight Then
+                                    inBounds = True
+                                End If
+                            Catch ex As System.Exception
+
+                            End Try
                         End If
 
                         'export stuff only if condition described above is true
@@ -162,7 +166,7 @@ Public Class IFCExport_OOC
                     ' file of that name is the target. This relies on the drawing name ending in a
                     ' three-letter extension.
                     ifcFilePath = Mid(AcadDoc.Database.Filename, 1, AcadDoc.Database.Filename.Length - 3) & "ifc"
-                    ifcModel.closeAndSave(ifcFilePath, True)
+                    retVal = ifcModel.closeAndSave(ifcFilePath, True)
 
                 Else
                     TORTERIOMessaging.MessageAdd2("Keine Objekte zum Exportieren auffindbar.", Nothing, TORTERIOMessaging.MsgTypes.Err, False, Nothing)
@@ -376,16 +380,23 @@ Public Class IFCExport_OOC
             MapTrans.LocalOrigin = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcCartesianPoint)(Sub(p)
                                                                                                                         p.SetXYZ(pos(0), pos(1), pos(2))
                                                                                                                     End Sub)
-            ' Only the Z rotation (in radians) and the insertion point go into the mapping
-            ' operator. Scale, Axis3 and the block normal are not set, so scaled or tilted inserts
-            ' come out unscaled and upright. Axis2 is Axis1 turned by +90° about Z: for rot = π/2,
-            ' Axis1 is (0,1,0) and Axis2 is (-1,0,0).
+            ' The rotation (in radians) turns Axis1 and Axis2 in the plane of the block normal
+            ' (its OCS), and Axis3 is the normal. Scale is not set, as the symbol's geometry is
+            ' already scaled. Axis2 is Axis1 turned by +90° about the normal: for rot = π/2 and
+            ' the normal (0,0,1), Axis1 is (0,1,0) and Axis2 is (-1,0,0).
             Dim rot = BlRef.Rotation
+            Dim nrm As Teigha.Geometry.Vector3d = BlRef.Normal
+            Dim ocs As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.PlaneToWorld(nrm)
+            Dim ax1 As Teigha.Geometry.Vector3d = New Teigha.Geometry.Vector3d(Math.Cos(rot), Math.Sin(rot), 0.0).TransformBy(ocs)
+            Dim ax2 As Teigha.Geometry.Vector3d = New Teigha.Geometry.Vector3d(-Math.Sin(rot), Math.Cos(rot), 0.0).TransformBy(ocs)
             MapTrans.Axis1 = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcDirection)(Sub(p)
-                                                                                                              p.SetXYZ(Math.Cos(rot), Math.Sin(rot), 0.0)
+                                                                                                              p.SetXYZ(ax1.X, ax1.Y, ax1.Z)
                                                                                                           End Sub)
             MapTrans.Axis2 = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcDirection)(Sub(p)
-                                                                                                              p.SetXYZ(-Math.Sin(rot), Math.Cos(rot), 0.0)
+                                                                                                              p.SetXYZ(ax2.X, ax2.Y, ax2.Z)
+                                                                                                          End Sub)
+            MapTrans.Axis3 = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcDirection)(Sub(p)
+                                                                                                              p.SetXYZ(nrm.X, nrm.Y, nrm.Z)
                                                                                                           End Sub)
             mI.MappingTarget = MapTrans
 

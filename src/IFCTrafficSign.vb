@@ -27,79 +27,81 @@ Public Class IFCTrafficSign
     ''' </summary>
     Public Shared Sub createSign(ByVal FileName As String)
 
-        Dim xbimEditor As IfcStore = IfcStore.Create(XbimSchemaVersion.Ifc4x3, XbimStoreType.InMemoryModel)
+        Using xbimEditor As IfcStore = IfcStore.Create(XbimSchemaVersion.Ifc4x3, XbimStoreType.InMemoryModel)
 
-        Using txn = xbimEditor.BeginTransaction("Verkehrszeichen mit Geometrie")
+            Using txn = xbimEditor.BeginTransaction("Verkehrszeichen mit Geometrie")
 
 
-            Dim project = xbimEditor.Instances.New(Of IfcProject)()
-            project.Name = "Verkehrszeichen-Projekt"
-            ' Must run before the representation below, which takes its context from the
-            ' RepresentationContexts filled here.
-            project.Initialize(ProjectUnits.SIUnitsUK)
+                Dim project = xbimEditor.Instances.New(Of IfcProject)()
+                project.Name = "Verkehrszeichen-Projekt"
+                ' Must run before the representation below, which takes its context from the
+                ' RepresentationContexts filled here.
+                project.Initialize(ProjectUnits.SIUnitsUK)
 
-            Dim site As IfcSite = xbimEditor.Instances.New(Of IfcSite)()
-            Dim road As IfcRoad = xbimEditor.Instances.New(Of IfcRoad)()
+                Dim site As IfcSite = xbimEditor.Instances.New(Of IfcSite)()
+                Dim road As IfcRoad = xbimEditor.Instances.New(Of IfcRoad)()
 
-            ' Verknüpfe Projekt, Site und Straße
-            xbimEditor.Instances.New(Of IfcRelAggregates)(Sub(rel)
-                                                              rel.RelatingObject = project
-                                                              rel.RelatedObjects.Add(site)
-                                                          End Sub)
+                ' Verknüpfe Projekt, Site und Straße
+                xbimEditor.Instances.New(Of IfcRelAggregates)(Sub(rel)
+                                                                  rel.RelatingObject = project
+                                                                  rel.RelatedObjects.Add(site)
+                                                              End Sub)
 
-            xbimEditor.Instances.New(Of IfcRelAggregates)(Sub(rel)
-                                                              rel.RelatingObject = site
-                                                              rel.RelatedObjects.Add(road)
-                                                          End Sub)
+                xbimEditor.Instances.New(Of IfcRelAggregates)(Sub(rel)
+                                                                  rel.RelatingObject = site
+                                                                  rel.RelatedObjects.Add(road)
+                                                              End Sub)
 
-            Dim IfcTrafficSignInstance As IfcSign = xbimEditor.Instances.New(Of IfcSign)()
-            IfcTrafficSignInstance.Name = "Einfahrt verboten"
+                Dim IfcTrafficSignInstance As IfcSign = xbimEditor.Instances.New(Of IfcSign)()
+                IfcTrafficSignInstance.Name = "Einfahrt verboten"
 
-            ' The sign is contained in the road's spatial structure, not aggregated into it.
-            xbimEditor.Instances.New(Of IfcRelContainedInSpatialStructure)(Sub(rel)
-                                                                               rel.RelatingStructure = road
-                                                                               rel.RelatedElements.Add(IfcTrafficSignInstance)
-                                                                           End Sub)
+                ' The sign is contained in the road's spatial structure, not aggregated into it.
+                xbimEditor.Instances.New(Of IfcRelContainedInSpatialStructure)(Sub(rel)
+                                                                                   rel.RelatingStructure = road
+                                                                                   rel.RelatedElements.Add(IfcTrafficSignInstance)
+                                                                               End Sub)
 
-            ' Schritt 1: Erstellen Sie das 2D-Profil des Verkehrszeichens (Kreis)
-            Dim circleProfile As IfcCircleProfileDef = xbimEditor.Instances.New(Of IfcCircleProfileDef)()
-            circleProfile.ProfileType = IfcProfileTypeEnum.CURVE
-            circleProfile.Radius = 0.3 ' Setzen Sie den gewünschten Radius
+                ' Schritt 1: Erstellen Sie das 2D-Profil des Verkehrszeichens (Kreis)
+                Dim circleProfile As IfcCircleProfileDef = xbimEditor.Instances.New(Of IfcCircleProfileDef)()
+                circleProfile.ProfileType = IfcProfileTypeEnum.AREA
+                circleProfile.Radius = 300.0 ' Setzen Sie den gewünschten Radius
 
-            ' Schritt 2: Definieren Sie die Richtung für die Extrusion (in diesem Fall Z-Achse)
-            Dim extrudeDirection As IfcDirection = xbimEditor.Instances.New(Of IfcDirection)()
-            extrudeDirection.SetXYZ(0, 0, 1)
+                ' Schritt 2: Definieren Sie die Richtung für die Extrusion (in diesem Fall Z-Achse)
+                Dim extrudeDirection As IfcDirection = xbimEditor.Instances.New(Of IfcDirection)()
+                extrudeDirection.SetXYZ(0, 0, 1)
 
-            ' Schritt 3: Erstellen Sie ein IfcExtrudedAreaSolid
-            Dim extrudedSolid As IfcExtrudedAreaSolid = xbimEditor.Instances.New(Of IfcExtrudedAreaSolid)()
-            ' The disc is 2 × 0.3 = 0.6 project length units across and 0.01 thick, a 60:1 ratio.
-            extrudedSolid.Depth = 0.01 ' Setzen Sie die Dicke des Verkehrszeichens nach den geeigneten Einheiten
-            extrudedSolid.ExtrudedDirection = extrudeDirection
-            extrudedSolid.SweptArea = circleProfile
+                ' Schritt 3: Erstellen Sie ein IfcExtrudedAreaSolid
+                Dim extrudedSolid As IfcExtrudedAreaSolid = xbimEditor.Instances.New(Of IfcExtrudedAreaSolid)()
+                ' The project length unit is the millimetre, so the disc is 600 mm across and 10 mm thick.
+                extrudedSolid.Depth = 10.0 ' Setzen Sie die Dicke des Verkehrszeichens nach den geeigneten Einheiten
+                extrudedSolid.ExtrudedDirection = extrudeDirection
+                extrudedSolid.SweptArea = circleProfile
 
-            ' Schritt 4: Erstellen Sie eine 3D-Repräsentation
-            Dim representation As IfcShapeRepresentation = xbimEditor.Instances.New(Of IfcShapeRepresentation)()
-            ' FirstOrDefault returns Nothing if Initialize created no context, and the
-            ' representation then has no context.
-            representation.ContextOfItems = project.RepresentationContexts.FirstOrDefault()
-            ' "Body" and "SweptSolid" are the standard IFC labels viewers look for; SweptSolid
-            ' matches the single extruded item.
-            representation.RepresentationIdentifier = "Body" ' Identifikator für die Repräsentation
-            representation.RepresentationType = "SweptSolid" ' Typ der Repräsentation
-            representation.Items.Add(extrudedSolid) ' Verkehrszeichen
+                ' Schritt 4: Erstellen Sie eine 3D-Repräsentation
+                Dim representation As IfcShapeRepresentation = xbimEditor.Instances.New(Of IfcShapeRepresentation)()
+                ' FirstOrDefault returns Nothing if Initialize created no context, and the
+                ' representation then has no context.
+                representation.ContextOfItems = project.RepresentationContexts.FirstOrDefault()
+                ' "Body" and "SweptSolid" are the standard IFC labels viewers look for; SweptSolid
+                ' matches the single extruded item.
+                representation.RepresentationIdentifier = "Body" ' Identifikator für die Repräsentation
+                representation.RepresentationType = "SweptSolid" ' Typ der Repräsentation
+                representation.Items.Add(extrudedSolid) ' Verkehrszeichen
 
-            ' Schritt 5: Fügen Sie die Repräsentation zum Verkehrszeichen hinzu
-            Dim doorRepresentation As IfcProductDefinitionShape = xbimEditor.Instances.New(Of IfcProductDefinitionShape)()
-            doorRepresentation.Representations.Add(representation)
-            IfcTrafficSignInstance.Representation = doorRepresentation
+                ' Schritt 5: Fügen Sie die Repräsentation zum Verkehrszeichen hinzu
+                Dim doorRepresentation As IfcProductDefinitionShape = xbimEditor.Instances.New(Of IfcProductDefinitionShape)()
+                doorRepresentation.Representations.Add(representation)
+                IfcTrafficSignInstance.Representation = doorRepresentation
 
-            ' Without Commit, the changes are rolled back when the Using block ends.
-            txn.Commit()
+                ' Without Commit, the changes are rolled back when the Using block ends.
+                txn.Commit()
+
+            End Using
+
+            ' Runs after the transaction closes, so only committed instances are written.
+            xbimEditor.SaveAs(FileName)
 
         End Using
-
-        ' Runs after the transaction closes, so only committed instances are written.
-        xbimEditor.SaveAs(FileName)
 
     End Sub
 

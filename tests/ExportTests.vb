@@ -20,6 +20,9 @@ Public Class ExportTests
         Assert.Equal(8, Regex.Matches(text, "=IFCGEOGRAPHICELEMENT\(").Count)
         Assert.Equal(3, Regex.Matches(text, "=IFCMAPPEDITEM\(").Count)
         Assert.Equal(2, Regex.Matches(text, "=IFCREPRESENTATIONMAP\(").Count)
+        ' Each face once: 18 for each frustum (two trunks, the bollard), 6 for each box (bench, lawn),
+        ' 2 for the crowns, 2 for the mesh and 2 for the terrain.
+        Assert.Equal(72, Regex.Matches(text, "=IFCFACE\(").Count)
     End Sub
 
     <Fact>
@@ -44,10 +47,21 @@ Public Class ExportTests
         IFCTrafficSign.createSign(file)
         Dim text = IO.File.ReadAllText(file)
         Assert.Matches("=IFCSIGN\('[^']+',\$,'Einfahrt verboten',\$,\$,\$,#\d+,\$,\$\);", text)
-        Assert.Matches("=IFCCIRCLEPROFILEDEF\(\.CURVE\.,\$,\$,0\.3\);", text)
-        Assert.Matches("=IFCEXTRUDEDAREASOLID\(#\d+,\$,#\d+,0\.01\);", text)
+        Assert.Matches("=IFCCIRCLEPROFILEDEF\(\.AREA\.,\$,\$,300\.\);", text)
+        Assert.Matches("=IFCEXTRUDEDAREASOLID\(#\d+,\$,#\d+,10\.\);", text)
         Assert.Contains("=IFCDIRECTION((0.,0.,1.));", text)
         Assert.Equal(2, Regex.Matches(text, "=IFCRELAGGREGATES\(").Count)
+    End Sub
+
+    <Fact>
+    Public Sub TiltedBlockReferenceIsMappedInThePlaneOfItsNormal()
+        Dim drawing As New Drawing()
+        Dim tree = drawing.Block("Baum", Drawing.Box(1))
+        drawing.Add(New BlockReference(New Point3d(2, 0, 0), tree.ObjectId) With {.Normal = New Vector3d(1, 0, 0)})
+        Assert.True(drawing.Export())
+        Dim text = File.ReadAllText(drawing.IfcFile)
+        Dim axes = Regex.Match(text, "=IFCCARTESIANTRANSFORMATIONOPERATOR3D\(#(\d+),#(\d+),#\d+,\$,#(\d+)\);").Groups
+        Assert.Equal({"(0.,1.,0.)", "(0.,0.,1.)", "(1.,0.,0.)"}, {1, 2, 3}.Select(Function(i) Regex.Match(text, "#" & axes(i).Value & "=IFCDIRECTION\((\(.*\))\);").Groups(1).Value))
     End Sub
 
     <Fact>
@@ -94,12 +108,16 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub NothingToExportOrNoDatabaseGivesFalse()
+    Public Sub NothingToExportNoDatabaseOrAFailedSaveGivesFalse()
         Dim drawing As New Drawing()
         drawing.Add(Drawing.Line(1, 1))
         Assert.False(drawing.Export())
         Assert.False(File.Exists(drawing.IfcFile))
         Assert.False(IFCExport_OOC.IfcExport(New Document(Nothing), drawing.Transaction, drawing.Ids, drawing.Attributes, False, 0.0))
+        Dim blocked As New Drawing()
+        blocked.Add(Drawing.Box(1))
+        Directory.CreateDirectory(blocked.IfcFile)
+        Assert.False(blocked.Export())
     End Sub
 
 End Class

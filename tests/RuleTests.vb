@@ -9,13 +9,16 @@ Imports Xunit
 Public Class RuleTests
 
     <Fact>
-    Public Sub DiscardedModelWritesNoFile()
+    Public Sub DiscardedModelWritesNoFileAndAnExistingFileIsKept()
         Dim file = IO.Path.Combine(IO.Directory.CreateTempSubdirectory().FullName, "discarded.ifc")
         Dim model As New IFCExport_Base4x3(True)
         model.getCreateSite("Park")
         Assert.True(model.closeAndDiscard())
         Assert.False(model.closeAndSave(file, True))
         Assert.False(IO.File.Exists(file))
+        IO.File.WriteAllText(file, "kept")
+        Assert.False(New IFCExport_Base4x3(True).closeAndSave(file, False))
+        Assert.Equal("kept", IO.File.ReadAllText(file))
     End Sub
 
     <Fact>
@@ -62,6 +65,9 @@ Public Class RuleTests
         Dim face As New Face(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(0, 1, 0), New Point3d(0, 0, 0))
         drawing.Add(face)
         Assert.Equal({"(0,0,0)(1,0,0)(0,1,0)", "(0,1,0)(1,0,0)(0,0,0)"}, Polygons(New IFCExportTools.CADObject(drawing.Transaction, face), True))
+        Dim repeatsThird As New Face(New Point3d(0, 0, 0), New Point3d(1, 0, 0), New Point3d(0, 1, 0), New Point3d(0, 1, 0))
+        drawing.Add(repeatsThird)
+        Assert.Equal({"(0,0,0)(1,0,0)(0,1,0)"}, Polygons(New IFCExportTools.CADObject(drawing.Transaction, repeatsThird), False))
     End Sub
 
     <Fact>

@@ -162,6 +162,7 @@ Namespace Teigha.DatabaseServices
         Public Property Position As Point3d
         Public Property Rotation As Double
         Public Property ScaleFactors As New Scale3d(1, 1, 1)
+        Public Property Normal As New Vector3d(0, 0, 1)
         Public ReadOnly Property BlockTableRecord As ObjectId
 
         Public Sub New(position As Point3d, blockTableRecord As ObjectId)
@@ -182,16 +183,17 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        ''' <summary>The corners of the block entities' extents, scaled, turned about Z and moved to Position.</summary>
+        ''' <summary>The corners of the block entities' extents, scaled, turned about the normal and moved to Position.</summary>
         Friend Overrides Function Points() As IEnumerable(Of Point3d)
-            Dim cos = Math.Cos(Rotation), sin = Math.Sin(Rotation)
+            Dim cos = Math.Cos(Rotation), sin = Math.Sin(Rotation), ocs = Matrix3d.PlaneToWorld(Normal)
             Return From e In Block.Entities
                    Let ext = e.GeometricExtents
                    From x In {ext.MinPoint.X, ext.MaxPoint.X}
                    From y In {ext.MinPoint.Y, ext.MaxPoint.Y}
                    From z In {ext.MinPoint.Z, ext.MaxPoint.Z}
                    Let sx = x * ScaleFactors.X, sy = y * ScaleFactors.Y
-                   Select New Point3d(Position.X + sx * cos - sy * sin, Position.Y + sx * sin + sy * cos, Position.Z + z * ScaleFactors.Z)
+                   Let v = New Vector3d(sx * cos - sy * sin, sx * sin + sy * cos, z * ScaleFactors.Z).TransformBy(ocs)
+                   Select New Point3d(Position.X + v.X, Position.Y + v.Y, Position.Z + v.Z)
         End Function
     End Class
 

@@ -92,6 +92,10 @@ Namespace Teigha.Geometry
                 Return Math.Sqrt(X * X + Y * Y + Z * Z)
             End Get
         End Property
+
+        Public Function TransformBy(matrix As Matrix3d) As Vector3d
+            Return matrix.Apply(Me)
+        End Function
     End Structure
 
     Public Structure Scale3d
@@ -106,22 +110,48 @@ Namespace Teigha.Geometry
         End Sub
     End Structure
 
-    ''' <summary>Holds a scaling about a centre, the one kind of matrix that the plug-in builds.</summary>
+    ''' <summary>Holds the images of the three axes and of the origin: a scaling about a centre, or a plane's coordinate system.</summary>
     Public Structure Matrix3d
-        Private ReadOnly pFactor As Double
-        Private ReadOnly pCentre As Point3d
+        Private ReadOnly pXAxis As Vector3d
+        Private ReadOnly pYAxis As Vector3d
+        Private ReadOnly pZAxis As Vector3d
+        Private ReadOnly pOrigin As Point3d
 
-        Private Sub New(factor As Double, centre As Point3d)
-            pFactor = factor
-            pCentre = centre
+        Private Sub New(xAxis As Vector3d, yAxis As Vector3d, zAxis As Vector3d, origin As Point3d)
+            pXAxis = xAxis
+            pYAxis = yAxis
+            pZAxis = zAxis
+            pOrigin = origin
         End Sub
 
         Public Shared Function Scaling(factor As Double, centre As Point3d) As Matrix3d
-            Return New Matrix3d(factor, centre)
+            Return New Matrix3d(New Vector3d(factor, 0, 0), New Vector3d(0, factor, 0), New Vector3d(0, 0, factor),
+                                New Point3d((1 - factor) * centre.X, (1 - factor) * centre.Y, (1 - factor) * centre.Z))
+        End Function
+
+        ''' <summary>From the coordinate system of the plane with this normal to the world's; its X axis is
+        ''' the world's Y or Z axis crossed with the normal, Y where the normal lies within 1/64 of Z.</summary>
+        Public Shared Function PlaneToWorld(normal As Vector3d) As Matrix3d
+            Dim zAxis = Unit(normal)
+            Dim xAxis = Unit(If(Math.Abs(zAxis.X) < 1 / 64 AndAlso Math.Abs(zAxis.Y) < 1 / 64, Cross(New Vector3d(0, 1, 0), zAxis), Cross(New Vector3d(0, 0, 1), zAxis)))
+            Return New Matrix3d(xAxis, Cross(zAxis, xAxis), zAxis, Point3d.Origin)
+        End Function
+
+        Private Shared Function Cross(a As Vector3d, b As Vector3d) As Vector3d
+            Return New Vector3d(a.Y * b.Z - a.Z * b.Y, a.Z * b.X - a.X * b.Z, a.X * b.Y - a.Y * b.X)
+        End Function
+
+        Private Shared Function Unit(v As Vector3d) As Vector3d
+            Return New Vector3d(v.X / v.Length, v.Y / v.Length, v.Z / v.Length)
+        End Function
+
+        Friend Function Apply(v As Vector3d) As Vector3d
+            Return New Vector3d(v.X * pXAxis.X + v.Y * pYAxis.X + v.Z * pZAxis.X, v.X * pXAxis.Y + v.Y * pYAxis.Y + v.Z * pZAxis.Y, v.X * pXAxis.Z + v.Y * pYAxis.Z + v.Z * pZAxis.Z)
         End Function
 
         Friend Function Apply(p As Point3d) As Point3d
-            Return New Point3d(pCentre.X + pFactor * (p.X - pCentre.X), pCentre.Y + pFactor * (p.Y - pCentre.Y), pCentre.Z + pFactor * (p.Z - pCentre.Z))
+            Dim v = Apply(New Vector3d(p.X, p.Y, p.Z))
+            Return New Point3d(pOrigin.X + v.X, pOrigin.Y + v.Y, pOrigin.Z + v.Z)
         End Function
     End Structure
 
@@ -225,20 +255,20 @@ Namespace Teigha.BoundaryRepresentation
 
     Public Class Mesh2dFilter
         Inherits Runtime.DisposableWrapper
-        Friend ReadOnly Breps As New List(Of Brep)
+        Friend ReadOnly Faces As New List(Of Face)
 
-        Public Sub Insert(brep As Brep, control As Mesh2dControl)
-            Breps.Add(brep)
+        Public Sub Insert(face As Face, control As Mesh2dControl)
+            Faces.Add(face)
         End Sub
     End Class
 
-    ''' <summary>Gives the facets of each face of each inserted brep; the control's spacing is not applied.</summary>
+    ''' <summary>Gives the facets of each inserted face; the control's spacing is not applied.</summary>
     Public Class Mesh2d
         Inherits Runtime.DisposableWrapper
         Public ReadOnly Property Element2ds As New List(Of Element2d)
 
         Public Sub New(filter As Mesh2dFilter)
-            For Each facet In filter.Breps.SelectMany(Function(b) b.Faces).SelectMany(Function(f) f.Facets)
+            For Each facet In filter.Faces.SelectMany(Function(f) f.Facets)
                 Element2ds.Add(New Element2d With {.Nodes = facet.Select(Function(p) New Node With {.Point = p}).ToList()})
             Next
         End Sub

@@ -50,13 +50,14 @@ Namespace Xbim.Ifc4x3.Kernel
         Public ReadOnly Property RepresentationContexts As New List(Of IfcGeometricRepresentationContext)
         Public Property UnitsInContext As IfcUnitAssignment
 
-        ''' <summary>Sets the metre as length unit and adds a 3D model context at the origin.</summary>
+        ''' <summary>Sets the millimetre as length unit, the UK's SI convention, and adds a 3D model context at the origin.</summary>
         Public Sub Initialize(units As ProjectUnits)
-            Dim metre = Model.Instances.New(Of IfcSIUnit)(Sub(u)
-                                                              u.UnitType = IfcUnitEnum.LENGTHUNIT
-                                                              u.Name = IfcSIUnitName.METRE
-                                                          End Sub)
-            UnitsInContext = Model.Instances.New(Of IfcUnitAssignment)(Sub(a) a.Units.Add(metre))
+            Dim millimetre = Model.Instances.New(Of IfcSIUnit)(Sub(u)
+                                                                   u.UnitType = IfcUnitEnum.LENGTHUNIT
+                                                                   u.Prefix = IfcSIPrefix.MILLI
+                                                                   u.Name = IfcSIUnitName.METRE
+                                                               End Sub)
+            UnitsInContext = Model.Instances.New(Of IfcUnitAssignment)(Sub(a) a.Units.Add(millimetre))
             Dim origin = Model.Instances.New(Of IfcCartesianPoint)(Sub(p) p.Coordinates.AddRange(New IfcLengthMeasure() {0.0, 0.0, 0.0}))
             RepresentationContexts.Add(Model.Instances.New(Of IfcGeometricRepresentationContext)(
                 Sub(c)
@@ -223,6 +224,10 @@ Namespace Xbim.Ifc4x3.MeasureResource
         LENGTHUNIT
     End Enum
 
+    Public Enum IfcSIPrefix
+        MILLI
+    End Enum
+
     Public Enum IfcSIUnitName
         METRE
     End Enum
@@ -230,10 +235,11 @@ Namespace Xbim.Ifc4x3.MeasureResource
     Public Class IfcSIUnit
         Inherits PersistEntity
         Public Property UnitType As IfcUnitEnum
+        Public Property Prefix As IfcSIPrefix?
         Public Property Name As IfcSIUnitName
 
         Friend Overrides Function StepAttributes() As Object()
-            Return New Object() {Derived, UnitType, Nothing, Name}
+            Return New Object() {Derived, UnitType, Prefix, Name}
         End Function
     End Class
 
@@ -324,9 +330,10 @@ Namespace Xbim.Ifc4x3.GeometryResource
         Public Property Axis1 As IfcDirection
         Public Property Axis2 As IfcDirection
         Public Property LocalOrigin As IfcCartesianPoint
+        Public Property Axis3 As IfcDirection
 
         Friend Overrides Function StepAttributes() As Object()
-            Return New Object() {Axis1, Axis2, LocalOrigin, Nothing, Nothing}
+            Return New Object() {Axis1, Axis2, LocalOrigin, Nothing, Axis3}
         End Function
     End Class
 
@@ -364,7 +371,7 @@ End Namespace
 
 Namespace Xbim.Ifc4x3.ProfileResource
     Public Enum IfcProfileTypeEnum
-        CURVE
+        AREA
     End Enum
 
     Public Class IfcCircleProfileDef
