@@ -1,7 +1,7 @@
 Imports Xbim.Ifc4x3.GeometryResource
 Imports Xbim.Ifc4x3.MeasureResource
 
-Module TEMP
+Module IfcCartesianPointExtensions
     <Extension>
     Public Sub SetXYZ(ByVal p As IfcCartesianPoint, ByVal x As Double, ByVal y As Double, ByVal z As Double)
         ' This appends, so a point that already holds coordinates gets more than three.
