@@ -52,32 +52,32 @@ Public Class IFCTrafficSign
                                                                   rel.RelatedObjects.Add(road)
                                                               End Sub)
 
-                Dim IfcTrafficSignInstance As IfcSign = xbimEditor.Instances.New(Of IfcSign)()
-                IfcTrafficSignInstance.Name = "Einfahrt verboten"
+                Dim trafficSign As IfcSign = xbimEditor.Instances.New(Of IfcSign)()
+                trafficSign.Name = "Einfahrt verboten"
 
                 ' The sign is contained in the road's spatial structure, not aggregated into it.
                 xbimEditor.Instances.New(Of IfcRelContainedInSpatialStructure)(Sub(rel)
                                                                                    rel.RelatingStructure = road
-                                                                                   rel.RelatedElements.Add(IfcTrafficSignInstance)
+                                                                                   rel.RelatedElements.Add(trafficSign)
                                                                                End Sub)
 
-                ' Schritt 1: Erstellen Sie das 2D-Profil des Verkehrszeichens (Kreis)
+                ' Erstellen Sie das 2D-Profil des Verkehrszeichens (Kreis)
                 Dim circleProfile As IfcCircleProfileDef = xbimEditor.Instances.New(Of IfcCircleProfileDef)()
                 circleProfile.ProfileType = IfcProfileTypeEnum.AREA
                 circleProfile.Radius = 300.0 ' Setzen Sie den gewünschten Radius
 
-                ' Schritt 2: Definieren Sie die Richtung für die Extrusion (in diesem Fall Z-Achse)
+                ' Definieren Sie die Richtung für die Extrusion (in diesem Fall Z-Achse)
                 Dim extrudeDirection As IfcDirection = xbimEditor.Instances.New(Of IfcDirection)()
                 extrudeDirection.SetXYZ(0, 0, 1)
 
-                ' Schritt 3: Erstellen Sie ein IfcExtrudedAreaSolid
+                ' Erstellen Sie ein IfcExtrudedAreaSolid
                 Dim extrudedSolid As IfcExtrudedAreaSolid = xbimEditor.Instances.New(Of IfcExtrudedAreaSolid)()
                 ' The project length unit is the millimetre, so the disc is 600 mm across and 10 mm thick.
                 extrudedSolid.Depth = 10.0 ' Setzen Sie die Dicke des Verkehrszeichens nach den geeigneten Einheiten
                 extrudedSolid.ExtrudedDirection = extrudeDirection
                 extrudedSolid.SweptArea = circleProfile
 
-                ' Schritt 4: Erstellen Sie eine 3D-Repräsentation
+                ' Erstellen Sie eine 3D-Repräsentation
                 Dim representation As IfcShapeRepresentation = xbimEditor.Instances.New(Of IfcShapeRepresentation)()
                 ' FirstOrDefault returns Nothing if Initialize created no context, and the
                 ' representation then has no context.
@@ -88,10 +88,10 @@ Public Class IFCTrafficSign
                 representation.RepresentationType = "SweptSolid" ' Typ der Repräsentation
                 representation.Items.Add(extrudedSolid) ' Verkehrszeichen
 
-                ' Schritt 5: Fügen Sie die Repräsentation zum Verkehrszeichen hinzu
-                Dim doorRepresentation As IfcProductDefinitionShape = xbimEditor.Instances.New(Of IfcProductDefinitionShape)()
-                doorRepresentation.Representations.Add(representation)
-                IfcTrafficSignInstance.Representation = doorRepresentation
+                ' Fügen Sie die Repräsentation zum Verkehrszeichen hinzu
+                Dim signShape As IfcProductDefinitionShape = xbimEditor.Instances.New(Of IfcProductDefinitionShape)()
+                signShape.Representations.Add(representation)
+                trafficSign.Representation = signShape
 
                 ' Without Commit, the changes are rolled back when the Using block ends.
                 txn.Commit()
@@ -104,18 +104,5 @@ Public Class IFCTrafficSign
         End Using
 
     End Sub
-
-    Public Sub PlaceholderOne()
-
-    End Sub
-
-    Public Sub PlaceholderTwo()
-
-    End Sub
-
-    Public Sub PlaceholderThree()
-
-    End Sub
-
 
 End Class
