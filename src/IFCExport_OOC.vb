@@ -126,29 +126,28 @@ Public Class IFCExport_OOC
                             Select Case True
                                 Case TypeOf entCAD Is Teigha.DatabaseServices.BlockReference
                                     Dim blRef As Teigha.DatabaseServices.BlockReference = entCAD
-                                    ifcExport_OOC.placeIfcGeomFromBlockRef2(ifcModel, TrAct, blRef, doubleSidedGeom, ObjAttr)
+                                    IFCExport_OOC.placeIfcGeomFromBlockRef(ifcModel, TrAct, blRef, doubleSidedGeom, ObjAttr)
                                 Case TypeOf entCAD Is Teigha.DatabaseServices.Region
                                     Dim region_ As Teigha.DatabaseServices.Region = entCAD
-                                    ifcExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, region_, Nothing), doubleSidedGeom, ObjAttr)
+                                    IFCExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, region_, Nothing), doubleSidedGeom, ObjAttr)
                                 Case TypeOf entCAD Is Teigha.DatabaseServices.PolyFaceMesh
                                     Dim MeshEnt As Teigha.DatabaseServices.PolyFaceMesh = entCAD
-                                    ifcExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, MeshEnt, Nothing), doubleSidedGeom, ObjAttr)
+                                    IFCExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, MeshEnt, Nothing), doubleSidedGeom, ObjAttr)
                                 Case TypeOf entCAD Is Bricscad.Civil.TinSurface
                                     Dim surf As Bricscad.Civil.TinSurface = entCAD
                                     'Is it a single surface...?!?
-                                    If (CInt(surf.Style) And 4) = 4 Then
-                                        ifcExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, surf, Nothing),
+                                    If (surf.Style And 4) = 4 Then
+                                        IFCExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, surf, Nothing),
                                                                           doubleSidedGeom, ObjAttr)
                                     End If
 
                                 Case Else
-                                    Dim objID2 As Teigha.DatabaseServices.ObjectId = entCAD.ObjectId
                                     ' Solids match none of the TypeOf cases above, so they are
                                     ' recognised by runtime class name and reopened as Solid3d
                                     ' from the same id.
-                                    If (objID2.ObjectClass.Name = "AcDb3dSolid") Then
+                                    If (objID.ObjectClass.Name = "AcDb3dSolid") Then
                                         Dim solid_ As Teigha.DatabaseServices.Solid3d = TrAct.GetObject(objID, OpenMode.ForRead)
-                                        ifcExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, solid_, Nothing),
+                                        IFCExport_OOC.placeIfcGeomFromEnt(ifcModel, TrAct, entCAD, New IFCExportTools.CADObject(TrAct, solid_, Nothing),
                                                                           doubleSidedGeom, ObjAttr)
                                     Else
                                         ' An unsupported type produces one message per object, and
@@ -207,7 +206,7 @@ Public Class IFCExport_OOC
             ' Invalid or erased ids are dropped without a message.
             If objID.IsValid AndAlso (Not objID.IsErased) Then
                 'go through all valid class names
-                If ifcExport_OOC.DXFNamesToUse.Contains(objID.ObjectClass.Name) Then
+                If IFCExport_OOC.DXFNamesToUse.Contains(objID.ObjectClass.Name) Then
                     Select Case objID.ObjectClass.Name
                         Case "AcDbBlockReference" ' baumscheiben, einzelne elemente ....
                             Dim blRef As Teigha.DatabaseServices.BlockReference = TrAct.GetObject(objID, OpenMode.ForRead)
@@ -273,8 +272,7 @@ Public Class IFCExport_OOC
 
         'check on valid CAD object
         If ((Not CADObj Is Nothing) AndAlso CADObj.isValid) Then
-            Dim rep = IfcProj.IfcModel.Instances.OfType(Of Xbim.Ifc4x3.RepresentationResource.IfcGeometricRepresentationContext)().FirstOrDefault()
-            'get site from IfcProj and geom context
+            'get site from IfcProj
             Dim siteName As String = "OoC Infrastruktur - "
             ' Objects without an OOCIFCThemeDesc attribute go to the site "OoC Infrastruktur -
             ' Global". Otherwise the site name is the prefix plus the theme text, e.g. "OoC
@@ -284,8 +282,6 @@ Public Class IFCExport_OOC
                 theme = ObjAttributes("OOCIFCThemeDesc").ToString()
             End If
             Dim ifcSite = IfcProj.getCreateSite(siteName & theme)
-            'spatial structure relating site to project
-            Dim ifcSiteRel = IfcProj.getSiteRelation(siteName & theme)
 
             'Get geom and add to Body representation
             Dim ifcRepItems As List(Of IfcRepresentationItem) = CADObj.getIfcRepresentationItems(IfcProj.IfcModel, doubleSided, scaleToUse)
@@ -334,14 +330,14 @@ Public Class IFCExport_OOC
     ''' <summary>
     ''' create ifc representation for given blockref
     ''' </summary>
-    Private Shared Function placeIfcGeomFromBlockRef2(ByRef IfcProj As IFCExport_Base4x3, ByRef TrAct As Teigha.DatabaseServices.Transaction,
+    Private Shared Function placeIfcGeomFromBlockRef(ByRef IfcProj As IFCExport_Base4x3, ByRef TrAct As Teigha.DatabaseServices.Transaction,
                                          ByRef BlRef As Teigha.DatabaseServices.BlockReference, doubleSided As Boolean,
                                          ByRef ObjAttributes As Dictionary(Of String, Object)) As Boolean
         'Return value
         Dim retVal As Boolean = True
 
         'get site from IfcProj and geom context
-        Dim rep = IfcProj.IfcModel.Instances.OfType(Of Xbim.Ifc4x3.RepresentationResource.IfcGeometricRepresentationContext)().FirstOrDefault()
+        Dim context = IfcProj.IfcModel.Instances.OfType(Of Xbim.Ifc4x3.RepresentationResource.IfcGeometricRepresentationContext)().FirstOrDefault()
         Dim siteName As String = "OoC Infrastruktur - "
         ' The site name is built by the same rule as in placeIfcGeomFromEnt. Both must stay
         ' identical so blocks and other entities of one theme share a site name.
@@ -362,7 +358,7 @@ Public Class IFCExport_OOC
         If Not (pBlockRepresentation Is Nothing) AndAlso pBlockRepresentation.isValid Then
             ' The symbol's representation items are evaluated in the block's context before RepMap
             ' is used as the mapping source below.
-            pBlockRepresentation.evalIfcRepresentationItems(IfcProj.IfcModel, rep, doubleSided)
+            pBlockRepresentation.evalIfcRepresentationItems(IfcProj.IfcModel, context, doubleSided)
 
             'create element 
             Dim ifcElement As IfcGeographicElement = IfcProj.IfcModel.Instances.New(Of IfcGeographicElement)
@@ -370,8 +366,8 @@ Public Class IFCExport_OOC
             ifcElement.Name = pBlockRepresentation.Key
 
             'add representation via MappedItem as shape rep items of element
-            Dim mI As Xbim.Ifc4x3.GeometryResource.IfcMappedItem = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcMappedItem)
-            mI.MappingSource = pBlockRepresentation.RepMap
+            Dim mappedItem As Xbim.Ifc4x3.GeometryResource.IfcMappedItem = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcMappedItem)
+            mappedItem.MappingSource = pBlockRepresentation.RepMap
             'define Cartesian(!) Map Transformation Operator
             Dim pos As Double() = {BlRef.Position.X, BlRef.Position.Y, BlRef.Position.Z}
             Dim MapTrans As Xbim.Ifc4x3.GeometryResource.IfcCartesianTransformationOperator3D =
@@ -398,17 +394,17 @@ Public Class IFCExport_OOC
             MapTrans.Axis3 = IfcProj.IfcModel.Instances.New(Of Xbim.Ifc4x3.GeometryResource.IfcDirection)(Sub(p)
                                                                                                               p.SetXYZ(nrm.X, nrm.Y, nrm.Z)
                                                                                                           End Sub)
-            mI.MappingTarget = MapTrans
+            mappedItem.MappingTarget = MapTrans
 
             ' set representation of element with MapTransformationOperator
-            Dim pTRepresent As IfcShapeRepresentation = IfcProj.IfcModel.Instances.New(Of IfcShapeRepresentation)()
-            pTRepresent.ContextOfItems = rep
+            Dim mappedRepresentation As IfcShapeRepresentation = IfcProj.IfcModel.Instances.New(Of IfcShapeRepresentation)()
+            mappedRepresentation.ContextOfItems = context
             'body
-            pTRepresent.RepresentationType = "MappedRepresentation"
-            pTRepresent.Items.Add(mI)
-            Dim pT_Product_Shape As IfcProductDefinitionShape = IfcProj.IfcModel.Instances.New(Of IfcProductDefinitionShape)()
-            pT_Product_Shape.Representations.Add(pTRepresent)
-            ifcElement.Representation = pT_Product_Shape
+            mappedRepresentation.RepresentationType = "MappedRepresentation"
+            mappedRepresentation.Items.Add(mappedItem)
+            Dim productShape As IfcProductDefinitionShape = IfcProj.IfcModel.Instances.New(Of IfcProductDefinitionShape)()
+            productShape.Representations.Add(mappedRepresentation)
+            ifcElement.Representation = productShape
 
             ' Block elements use the symbol's placement instead of the site placement.
             ifcElement.ObjectPlacement = pBlockRepresentation.Placement
