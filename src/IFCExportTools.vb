@@ -50,17 +50,17 @@ Public Class IFCExportTools
     ''' Creates a new style on every call; the bytes are scaled to 0..1, so 128 becomes about 0.502.
     ''' RGB must hold at least three entries.
     ''' </summary>
-    Private Shared Function createColorStyle(ByRef IfcStore As IfcStore, ByVal RGB As Byte()) As IfcSurfaceStyle
+    Private Shared Function createColorStyle(ByRef Model As IfcStore, ByVal RGB As Byte()) As IfcSurfaceStyle
 
-        Dim Style As IfcSurfaceStyle = IfcStore.Instances.New(Of IfcSurfaceStyle)()
+        Dim Style As IfcSurfaceStyle = Model.Instances.New(Of IfcSurfaceStyle)()
         ' BOTH lets viewers colour either side of single-sided faces.
         Style.Side = IfcSurfaceSide.BOTH
-        Dim ItemRendering As IfcSurfaceStyleRendering = IfcStore.Instances.New(Of IfcSurfaceStyleRendering)()
-        ItemRendering.SurfaceColour = IfcStore.Instances.New(Of IfcColourRgb)(Sub(col)
-                                                                                  col.Red = CType(RGB(0) / 255.0, IfcNormalisedRatioMeasure)
-                                                                                  col.Green = CType(RGB(1) / 255.0, IfcNormalisedRatioMeasure)
-                                                                                  col.Blue = CType(RGB(2) / 255.0, IfcNormalisedRatioMeasure)
-                                                                              End Sub)
+        Dim ItemRendering As IfcSurfaceStyleRendering = Model.Instances.New(Of IfcSurfaceStyleRendering)()
+        ItemRendering.SurfaceColour = Model.Instances.New(Of IfcColourRgb)(Sub(col)
+                                                                              col.Red = RGB(0) / 255.0
+                                                                              col.Green = RGB(1) / 255.0
+                                                                              col.Blue = RGB(2) / 255.0
+                                                                          End Sub)
         Style.Styles.Add(ItemRendering)
         Return Style
     End Function
@@ -211,27 +211,25 @@ Public Class IFCExportTools
                 For Each dtTriangle In DgmObj.GetTriangles(False)
 
                     Dim Pnts As New Point3dCollection
-                    Dim elem_attempt As Boolean = True
-                    Dim omagle As Double
-                    Dim omsigma As Double
+                    Dim centroidX As Double
+                    Dim centroidY As Double
 
                     Dim listPts As List(Of Point3d) = New List(Of Point3d) From {
                             dtTriangle.Vertex1.Location, dtTriangle.Vertex2.Location, dtTriangle.Vertex3.Location
                         }
 
-                    omagle = listPts.Average(Function(pt) pt.X)
-                    omsigma = listPts.Average(Function(pt) pt.Y)
+                    centroidX = listPts.Average(Function(pt) pt.X)
+                    centroidY = listPts.Average(Function(pt) pt.Y)
 
-                    Dim ptOrd1 As System.Func(Of Point3d, Double) = Function(pt)
-                                                                        Return Math.Atan2(pt.Y - omsigma, pt.X - omagle)
-                                                                    End Function
+                    Dim polarAngle As System.Func(Of Point3d, Double) = Function(pt)
+                                                                            Return Math.Atan2(pt.Y - centroidY, pt.X - centroidX)
+                                                                        End Function
 
                     ' Vertices are sorted by polar angle around their XY centroid, from highest to
                     ' lowest, in the range -π to π.
-                    Dim pOrdered As List(Of Point3d) = listPts.OrderByDescending(ptOrd1).ToList()
-                    Dim Aplicar_Correccion_de_Continuidad As Boolean = False
+                    Dim pOrdered As List(Of Point3d) = listPts.OrderByDescending(polarAngle).ToList()
 
-                    ' Change the order of the pOrdened vertices for export in radianes
+                    ' The vertices are added in reverse order, from the lowest angle to the highest.
                     Pnts.Add(pOrdered(2))
                     Pnts.Add(pOrdered(1))
                     Pnts.Add(pOrdered(0))
@@ -367,7 +365,7 @@ Public Class IFCExportTools
                     pFaces.Add(New CADFace(Pnts, ColB))
                 Else
 
-                    Dim B As Brep = CType(Fc, BrepEntity).Brep
+                    Dim B As Brep = Fc.Brep
                     ' Mesh density comes from the bounding block axes: for directions with
                     ' components 10, 20 and 0 the length is about 22.36, so nodes are at most
                     ' about 1.12 apart.
@@ -377,7 +375,6 @@ Public Class IFCExportTools
                         m2c.MaxSubdivisions = 100
                         Using m2f As Mesh2dFilter = New Mesh2dFilter
                             m2f.Insert(Fc, m2c)
-                            Dim faceNumber = 0
                             Using m2d As Mesh2d = New Mesh2d(m2f)
                                 For Each el2d As Element2d In m2d.Element2ds
                                     Dim Pnts As Point3dCollection = New Point3dCollection
