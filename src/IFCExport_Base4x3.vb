@@ -47,14 +47,14 @@ Public Class IFCExport_Base4x3
             pIfcSiteRelations = New Dictionary(Of String, Xbim.Ifc4x3.ProductExtension.IfcRelContainedInSpatialStructure)
 
             'Units
-            Dim pIfcUnitAssignment As IfcUnitAssignment = pIfcModel.Instances.New(Of IfcUnitAssignment)()
-            Dim pIfcSIUnit As IfcSIUnit = pIfcModel.Instances.New(Of IfcSIUnit)()
-            pIfcSIUnit.UnitType = IfcUnitEnum.LENGTHUNIT
-            pIfcSIUnit.Name = IfcSIUnitName.METRE
-            pIfcUnitAssignment.Units.Add(pIfcSIUnit)
+            Dim aUnitAssignment As IfcUnitAssignment = pIfcModel.Instances.New(Of IfcUnitAssignment)()
+            Dim aSIUnit As IfcSIUnit = pIfcModel.Instances.New(Of IfcSIUnit)()
+            aSIUnit.UnitType = IfcUnitEnum.LENGTHUNIT
+            aSIUnit.Name = IfcSIUnitName.METRE
+            aUnitAssignment.Units.Add(aSIUnit)
             ' This is assigned after Initialize, so the project keeps this assignment, which holds
             ' only the metre length unit.
-            pIfcProject.UnitsInContext = pIfcUnitAssignment
+            pIfcProject.UnitsInContext = aUnitAssignment
 
             pIsInitialized = True
         Catch ex As Exception
